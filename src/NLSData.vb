@@ -45,7 +45,7 @@ Public Class NLSData
         Dim IsSuccess As Boolean = Not isErrorOccurred
 
         Dim constr As String = System.Configuration.ConfigurationManager.ConnectionStrings("constr").ConnectionString
-        Logger.WriteLog(strBatchID, "constr loaded")
+        Logger.WriteLog(strLogFileName, "constr loaded")
 
         Using con As New SqlConnection(constr)
             con.Open()

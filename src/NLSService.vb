@@ -160,7 +160,7 @@ Public Class NlsService
                             Logger.WriteLog(LogFilePath, "StartOfNLSData.TruncateData()")
                             ' TruncateData runs before Upload; if it leaves IsError set, every
                             ' later step is skipped through Finish.
-                            NLSData.TruncateData(BatchID, IsError, ErrorMessage)
+                            NLSData.TruncateData(LogFilePath, IsError, ErrorMessage)
                             Logger.WriteLog(LogFilePath, "EndOfNLSData.TruncateData()")
 
                             If (IsError = False) Then
