@@ -331,8 +331,10 @@ Public Class NLSData
 
 #Region "Generate SHA256 File"
     ''' <summary>
-    ''' Creates or overwrites the file at strSha256SumFilePathName and writes the text of
-    ''' strXmlFilePathName into it. The returned value is True only when the write completed.
+    ''' Creates or overwrites the file at strSha256SumFilePathName and writes one sha256sum line
+    ''' into it: the SHA-256 of the XML file's bytes in lowercase hex, two spaces and the XML file's
+    ''' name, so sha256sum -c passes in that folder. The returned value is True only when the write
+    ''' completed.
     ''' </summary>
     Public Shared Function GenerateSha256SumFile(ByVal strLogFileName As String, _
                                                  ByVal strXmlFilePathName As String, _
@@ -345,7 +347,10 @@ Public Class NLSData
 
         Try
             Using outfile As New StreamWriter(strSha256SumFilePathName)
-                outfile.Write(strXmlFilePathName)
+                Using sha As SHA256 = SHA256.Create()
+                    Dim hash As Byte() = sha.ComputeHash(File.ReadAllBytes(strXmlFilePathName))
+                    outfile.Write(BitConverter.ToString(hash).Replace("-", "").ToLower() & "  " & Path.GetFileName(strXmlFilePathName) & vbLf)
+                End Using
                 isSuccess = True
             End Using
         Catch ex As Exception
