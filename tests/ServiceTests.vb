@@ -6,13 +6,18 @@ Imports Xunit
 Public Class ServiceTests
 
     <Fact>
-    Public Sub MonoServiceStartsTheServiceAndSigtermStopsIt()
+    Public Sub MonoServiceStartsTheServiceTicksAndSigtermStopsIt()
         Dim folder As String = NewWorkFolder()
-        Dim lockFile As String = StartUnderMonoService(folder)
-        Dim started As String = File.ReadAllText(Path.Combine(folder, "NLS", "Log", "ServiceLog.txt"))
-        Assert.Contains("StartOfService", started)
-        Assert.Contains("EndOfBatch::BatchID", started)
-        Run("kill", File.ReadAllText(lockFile).Trim())
+        Dim lockFile As String = StartUnderMonoService(folder, "TimerInterval", "1")
+        Try
+            Dim started As String = File.ReadAllText(Path.Combine(folder, "NLS", "Log", "ServiceLog.txt"))
+            Assert.Contains("StartOfService", started)
+            Assert.Contains("EndOfBatch::BatchID", started)
+            ' A minute on, the timer's tick runs another batch, which finds today's file archived.
+            WaitForServiceLog(folder, "FileNotAvailableToProcess", seconds:=90)
+        Finally
+            Run("kill", File.ReadAllText(lockFile).Trim())
+        End Try
         WaitForServiceLog(folder, "StopOfService")
         Assert.Single(Directory.GetFiles(Path.Combine(folder, "NLS", "Archive")))
     End Sub

@@ -61,9 +61,9 @@ Public Module TestHelpers
         Return lockFile
     End Function
 
-    Public Function WaitForServiceLog(folder As String, text As String) As String
+    Public Function WaitForServiceLog(folder As String, text As String, Optional seconds As Integer = 60) As String
         Dim serviceLog As String = Path.Combine(folder, "NLS", "Log", "ServiceLog.txt")
-        For i As Integer = 1 To 600
+        For i As Integer = 1 To seconds * 10
             If File.Exists(serviceLog) AndAlso File.ReadAllText(serviceLog).Contains(text) Then Return File.ReadAllText(serviceLog)
             Thread.Sleep(100)
         Next
