@@ -414,7 +414,7 @@ Public Class NLSData
     ''' <summary>
     ''' PGP-encrypts the source file into encryptedFilePathName using the public key file named in
     ''' config. A missing source file sets isErrorOccurred without filling strErrorText. An
-    ''' exception from the encryption itself fills strErrorText and the log.
+    ''' exception from the encryption itself fills strErrorText and the log and sets isErrorOccurred.
     ''' </summary>
     Public Shared Sub EncryptFile(ByVal strLogFileName As String, _
                                   ByVal strSourceFilePathName As String, _
@@ -438,6 +438,7 @@ Public Class NLSData
             strErrorText = "EncryptFile::ErrorOccurred-Message" + ex.Message.ToString + " Write On " & Now()
             Logger.WriteLog(strLogFileName, strErrorText)
             Logger.WriteLog(strLogFileName, "ErrorOccurred:Encryption-" + ex.StackTrace.ToString)
+            isErrorOccurred = True
         End Try
     End Sub
 
@@ -466,6 +467,7 @@ Public Class NLSData
             strErrorText = "MoveSourceFileToArchive::ErrorOccurred-Message" + ex.Message.ToString + " Write On " & Now()
             Logger.WriteLog(strLogFileName, strErrorText)
             Logger.WriteLog(strLogFileName, "MoveSourceFileToArchive::ErrorOccurred:" + ex.StackTrace.ToString)
+            isErrorOccurred = True
         End Try
 
     End Sub
@@ -491,6 +493,7 @@ Public Class NLSData
             strErrorText = "MoveSourceFileToErrorFolder::ErrorOccurred-Message" + ex.Message.ToString + " Write On " & Now()
             Logger.WriteLog(strLogFileName, strErrorText)
             Logger.WriteLog(strLogFileName, "MoveSourceFileToErrorFolder::ErrorOccurred-" + ex.StackTrace.ToString)
+            isErrorOccurred = True
         End Try
     End Sub
 #End Region
@@ -514,6 +517,7 @@ Public Class NLSData
             strErrorText = "CopyPGPFile::ErrorOccurred-Message" + ex.Message.ToString + " Write On " & Now()
             Logger.WriteLog(strLogFileName, strErrorText)
             Logger.WriteLog(strLogFileName, "CopyPGPFile::ErrorOccurred-" + ex.StackTrace.ToString)
+            isErrorOccurred = True
         End Try
     End Sub
 

@@ -282,11 +282,11 @@ Public Class NlsService
                 NLSData.CopyPGPFile(LogFilePath, strPGPFilePathName, CopyFilePath, IsError, ErrorMessage)
                 Logger.WriteLog(LogFilePath, "EndOfNLSData.CopyPGPFile()")
             End If
-' Reached either by falling through or by GoTo from a failed step. On error the source goes to
-' ErrorFolderPath under its own name, and that path is kept for LogTable.
+' Reached either by falling through or by GoTo from a failed step. On error the source, unless
+' already archived, goes to ErrorFolderPath under its own name, and that path is kept for LogTable.
 Finish:
                             '--------------------------------------------------------
-                            If IsError = True Then
+                            If IsError = True AndAlso File.Exists(fInfo.FullName) Then
                                 fileErrorPathName = ConfigurationManager.AppSettings("ErrorFolderPath")
                                 fileErrorPathName = fileErrorPathName + fInfo.Name
                                 NLSData.MoveSourceFileToErrorFolder(LogFilePath, fInfo.FullName, fileErrorPathName, IsError, ErrorMessage)

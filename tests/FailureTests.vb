@@ -32,4 +32,9 @@ Public Class FailureTests
         Assert.Empty(Directory.GetFiles("NLS/Target", "*.xml", SearchOption.AllDirectories))
     End Sub
 
+    <Fact>
+    Public Sub MissingPublicKeyFailsInEncryption()
+        Assert.StartsWith("EncryptFile::ErrorOccurred", RunFailingBatch("PgpPublicKeyFileName", "NLS/Keys/missing.asc"))
+    End Sub
+
 End Class

@@ -8,6 +8,7 @@ Public Class ServiceTests
     <Fact>
     Public Sub MonoServiceStartsTheServiceTicksAndSigtermStopsIt()
         Dim folder As String = NewWorkFolder()
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "public.asc"), Path.Combine(folder, "NLS", "Keys", "public.asc"))
         Dim lockFile As String = StartUnderMonoService(folder, "TimerInterval", "1")
         Try
             Dim started As String = File.ReadAllText(Path.Combine(folder, "NLS", "Log", "ServiceLog.txt"))
