@@ -278,6 +278,7 @@ Public Class NLSData
                 Catch ex As Exception
                     Logger.WriteLog(strLogFileName, "Upload::ErrorOccurred-Message" + ex.Message.ToString + " Write On " & Now())
                     Logger.WriteLog(strLogFileName, "ErrorOccurred:ExtractDataFromDB-" + ex.StackTrace.ToString)
+                    Throw
                 End Try
             End Using
             con.Close()
@@ -313,8 +314,8 @@ Public Class NLSData
         Logger.WriteLog(strLogFileName, "Start --ExtractDataFromDB")
 
         Try
-            ' ExtractDataFromDB runs inside this Try, so a connection failure during extraction is
-            ' also caught and reported through the ByRef flags.
+            ' ExtractDataFromDB runs inside this Try, so a connection or procedure failure during
+            ' extraction is also caught and reported through the ByRef flags.
             Call Export.XmlExport(strLogFileName, ExtractDataFromDB(strLogFileName), XmlSaveFilePathName)
         Catch ex As Exception
             strErrorText = "ExportNLSData::ErrorOccurred-Message" + ex.Message.ToString + " Write On " & Now()
