@@ -379,6 +379,7 @@ Public Class NLSData
         Dim isSuccess As Boolean = False
         Try
             ZipFile.CreateFromDirectory(folderPath, zipPath)
+            isSuccess = True
         Catch ex As Exception
             strErrorText = "GenerateZipFile:ErrorOccurred-" + ex.Message.ToString + " Write On " & Now()
             Logger.WriteLog(strLogFileName, strErrorText)

@@ -82,6 +82,8 @@ Public Class BatchTests
         Using archive = ZipFile.OpenRead(_batch.OneFile(_batch.Target, "*.zip"))
             Assert.Equal({".sha256", ".xml"}, archive.Entries.Select(Function(entry) Path.GetExtension(entry.Name)).OrderBy(Function(x) x))
         End Using
+        Dim xmlFolder As String = Path.GetDirectoryName(_batch.OneFile(_batch.Target, "*.xml"))
+        Assert.True(NLSData.GenerateZipFile(Path.Combine(_batch.Folder, "zip.log"), xmlFolder, Path.Combine(_batch.Folder, "again.zip"), False, ""))
     End Sub
 
     <Fact>
