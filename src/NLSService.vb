@@ -12,8 +12,8 @@ Public Class NlsService
 
     ''' <summary>
     ''' TimerInterval is read in minutes: a setting of 5 becomes 5 * 1000 * 60 = 300000 ms. The
-    ''' first batch runs synchronously inside OnStart, so the service finishes starting only after
-    ''' that batch returns.
+    ''' first batch runs on a thread-pool thread, so the service finishes starting without waiting
+    ''' for that batch.
     ''' </summary>
     Protected Overrides Sub OnStart(ByVal args() As String)
         Dim timerinterval As Integer = CInt(ConfigurationManager.AppSettings("TimerInterval"))
@@ -27,9 +27,11 @@ Public Class NlsService
         ' handle Elapsed. System.Timers.Timer raises Elapsed on a thread-pool thread, so a tick
         ' can arrive while a batch is still running.
         AddHandler Timer1.Elapsed, AddressOf Timer1_Elapsed
-        Logger.WriteServiceLog("*****StartOfRunNLS******")
-        Call RunNLS()
-        Logger.WriteServiceLog("*****EndOfRunNLS******")
+        Threading.Tasks.Task.Run(Sub()
+                                     Logger.WriteServiceLog("*****StartOfRunNLS******")
+                                     Call RunNLS()
+                                     Logger.WriteServiceLog("*****EndOfRunNLS******")
+                                 End Sub)
     End Sub
     ''' <summary>
     ''' Builds the expected path by plain concatenation, so SourceFolderPath must end with a

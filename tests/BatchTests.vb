@@ -14,6 +14,7 @@ Public Class BatchFixture
     Public ReadOnly Source As String
     Public ReadOnly GnuPGHome As String
     Public ReadOnly Target As String
+    Public ReadOnly StartReturnedBeforeBatchEnded As Boolean
 
     Public Sub New()
         Folder = NewWorkFolder()
@@ -22,7 +23,9 @@ Public Class BatchFixture
         Run("mkdir", "-m 700 """ & GnuPGHome & """")
         Run("gpg", Gpg("--passphrase """" --quick-gen-key ""NLS <nls@localhost>"" rsa2048 encr never"))
         Run("gpg", Gpg("--armor --output NLS/Keys/public.asc --export nls@localhost"))
-        Call New TestService().StartService()
+        Dim service As New TestService()
+        service.StartService()
+        StartReturnedBeforeBatchEnded = service.ReturnedBeforeBatchEnded
         Target = Directory.GetDirectories(Path.Combine(Folder, "NLS", "Target")).Single()
     End Sub
 
@@ -46,6 +49,11 @@ Public Class BatchTests
 
     Public Sub New(batch As BatchFixture)
         _batch = batch
+    End Sub
+
+    <Fact>
+    Public Sub OnStartReturnsBeforeItsFirstBatchEnds()
+        Assert.True(_batch.StartReturnedBeforeBatchEnded)
     End Sub
 
     <Fact>

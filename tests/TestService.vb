@@ -15,9 +15,25 @@ Imports Xunit
 Public Class TestService
     Inherits NlsService
 
+    Public ReturnedBeforeBatchEnded As Boolean
+
+    ''' <summary>Calls OnStart, notes whether it returned before its batch ended, and waits for that
+    ''' batch, which runs on another thread.</summary>
     Public Sub StartService()
+        Dim ended As Integer = RunsEnded()
         OnStart(Nothing)
+        ReturnedBeforeBatchEnded = RunsEnded() = ended
+        For i As Integer = 1 To 600
+            If RunsEnded() > ended Then Return
+            Thread.Sleep(100)
+        Next
+        Throw New TimeoutException("OnStart's batch did not end")
     End Sub
+
+    Private Shared Function RunsEnded() As Integer
+        If Not File.Exists("NLS/Log/ServiceLog.txt") Then Return 0
+        Return File.ReadAllLines("NLS/Log/ServiceLog.txt").Count(Function(line) line.EndsWith("*****EndOfRunNLS******"))
+    End Function
 End Class
 
 Public Module TestHelpers
