@@ -298,10 +298,11 @@ Finish:
                             Logger.WriteServiceLog("EndOfBatch::BatchID: " & BatchID)
                         Catch ex As Exception
                             ' An exception thrown inside the Try skips Finish's error-folder move
-                            ' and the EndOfBatch service line, but IsProcess is still cleared so
-                            ' the next tick can run.
+                            ' and the EndOfBatch service line, but the batch is logged as failed and
+                            ' IsProcess is still cleared so the next tick can run.
                             Logger.WriteServiceLog("Exception" & ex.Message.ToString & " Write On " & Now())
                             Logger.WriteServiceLog("Exception:" & ex.StackTrace.ToString)
+                            IsError = True
                             NLSData.IsProcess = False
                         End Try
                         '----------------------------------------------------
