@@ -398,13 +398,14 @@ Public Class NLSData
     ''' </summary>
     Private Shared Function GetDateTimeStamp() As String
         Dim strDateTimeStamp As String = String.Empty
-        Dim Yr As String = DateTime.Now.Year.ToString
-        Dim Mn As String = IIf(DateTime.Now.Month.ToString.Length = 1, "0" & DateTime.Now.Month.ToString, DateTime.Now.Month.ToString)
-        Dim Dt As String = IIf(DateTime.Now.Day.ToString.Length = 1, "0" & DateTime.Now.Day.ToString, DateTime.Now.Day.ToString)
+        Dim dtNow As DateTime = DateTime.Now
+        Dim Yr As String = dtNow.Year.ToString
+        Dim Mn As String = IIf(dtNow.Month.ToString.Length = 1, "0" & dtNow.Month.ToString, dtNow.Month.ToString)
+        Dim Dt As String = IIf(dtNow.Day.ToString.Length = 1, "0" & dtNow.Day.ToString, dtNow.Day.ToString)
 
-        Dim Hr As String = IIf(DateTime.Now.Hour.ToString.Length = 1, "0" & DateTime.Now.Hour.ToString, DateTime.Now.Hour.ToString)
-        Dim Mi As String = IIf(DateTime.Now.Minute.ToString.Length = 1, "0" & DateTime.Now.Minute.ToString, DateTime.Now.Minute.ToString)
-        Dim Se As String = IIf(DateTime.Now.Second.ToString.Length = 1, "0" & DateTime.Now.Second.ToString, DateTime.Now.Second.ToString)
+        Dim Hr As String = IIf(dtNow.Hour.ToString.Length = 1, "0" & dtNow.Hour.ToString, dtNow.Hour.ToString)
+        Dim Mi As String = IIf(dtNow.Minute.ToString.Length = 1, "0" & dtNow.Minute.ToString, dtNow.Minute.ToString)
+        Dim Se As String = IIf(dtNow.Second.ToString.Length = 1, "0" & dtNow.Second.ToString, dtNow.Second.ToString)
 
         strDateTimeStamp = Yr + Mn + Dt + Hr + Mi + Se
 

@@ -336,12 +336,13 @@ Finish:
     ''' </summary>
     Private Shared Function GetDateTimeStamp() As String
         Dim datestring As String = String.Empty
-        Dim yearstring As String = DateTime.Now.Year.ToString()
-        Dim monthstring As String = IIf(DateTime.Now.Month.ToString().Length = 1, "0" & DateTime.Now.Month.ToString(), DateTime.Now.Month.ToString())
-        Dim daystring As String = IIf(DateTime.Now.Day.ToString().Length = 1, "0" & DateTime.Now.Day.ToString(), DateTime.Now.Day.ToString())
-        Dim hourstring As String = IIf(DateTime.Now.Hour.ToString().Length = 1, "0" & DateTime.Now.Hour.ToString(), DateTime.Now.Hour.ToString())
-        Dim minutestring As String = IIf(DateTime.Now.Minute.ToString().Length = 1, "0" & DateTime.Now.Minute.ToString(), DateTime.Now.Minute.ToString())
-        Dim secondstring As String = IIf(DateTime.Now.Second.ToString().Length = 1, "0" & DateTime.Now.Second.ToString(), DateTime.Now.Second.ToString())
+        Dim dtNow As DateTime = DateTime.Now
+        Dim yearstring As String = dtNow.Year.ToString()
+        Dim monthstring As String = IIf(dtNow.Month.ToString().Length = 1, "0" & dtNow.Month.ToString(), dtNow.Month.ToString())
+        Dim daystring As String = IIf(dtNow.Day.ToString().Length = 1, "0" & dtNow.Day.ToString(), dtNow.Day.ToString())
+        Dim hourstring As String = IIf(dtNow.Hour.ToString().Length = 1, "0" & dtNow.Hour.ToString(), dtNow.Hour.ToString())
+        Dim minutestring As String = IIf(dtNow.Minute.ToString().Length = 1, "0" & dtNow.Minute.ToString(), dtNow.Minute.ToString())
+        Dim secondstring As String = IIf(dtNow.Second.ToString().Length = 1, "0" & dtNow.Second.ToString(), dtNow.Second.ToString())
         datestring = yearstring + monthstring + daystring + hourstring + minutestring + secondstring
 
 
@@ -353,9 +354,10 @@ Finish:
     ''' </summary>
     Private Shared Function GetDateStamp() As String
         Dim datestring As String = String.Empty
-        Dim yearstring As String = DateTime.Now.Year.ToString()
-        Dim monthstring As String = IIf(DateTime.Now.Month.ToString().Length = 1, "0" & DateTime.Now.Month.ToString(), DateTime.Now.Month.ToString())
-        Dim daystring As String = IIf(DateTime.Now.Day.ToString().Length = 1, "0" & DateTime.Now.Day.ToString(), DateTime.Now.Day.ToString())
+        Dim dtNow As DateTime = DateTime.Now
+        Dim yearstring As String = dtNow.Year.ToString()
+        Dim monthstring As String = IIf(dtNow.Month.ToString().Length = 1, "0" & dtNow.Month.ToString(), dtNow.Month.ToString())
+        Dim daystring As String = IIf(dtNow.Day.ToString().Length = 1, "0" & dtNow.Day.ToString(), dtNow.Day.ToString())
         datestring = daystring + monthstring + yearstring
 
         Return datestring
