@@ -27,11 +27,7 @@ Public Class NlsService
         ' handle Elapsed. System.Timers.Timer raises Elapsed on a thread-pool thread, so a tick
         ' can arrive while a batch is still running.
         AddHandler Timer1.Elapsed, AddressOf Timer1_Elapsed
-        Threading.Tasks.Task.Run(Sub()
-                                     Logger.WriteServiceLog("*****StartOfRunNLS******")
-                                     Call RunNLS()
-                                     Logger.WriteServiceLog("*****EndOfRunNLS******")
-                                 End Sub)
+        Threading.Tasks.Task.Run(AddressOf Timer1_Elapsed)
     End Sub
     ''' <summary>
     ''' Builds the expected path by plain concatenation, so SourceFolderPath must end with a
@@ -370,8 +366,8 @@ Finish:
     End Sub
 
     ''' <summary>
-    ''' Runs a full batch attempt on each tick, and RunNLS's IsProcess check decides whether the
-    ''' batch goes ahead.
+    ''' Runs a full batch attempt at start and on each tick, and RunNLS's IsProcess check decides
+    ''' whether the batch goes ahead.
     ''' </summary>
     Private Sub Timer1_Elapsed()
         Logger.WriteServiceLog("*****StartOfRunNLS******")
