@@ -11,7 +11,7 @@ Public Class ServiceTests
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "public.asc"), Path.Combine(folder, "NLS", "Keys", "public.asc"))
         Dim lockFile As String = StartUnderMonoService(folder, "TimerInterval", "1")
         Try
-            Dim started As String = File.ReadAllText(Path.Combine(folder, "NLS", "Log", "ServiceLog.txt"))
+            Dim started As String = ServiceLog(folder)
             Assert.Contains("StartOfService", started)
             Assert.Contains("EndOfBatch::BatchID", started)
             ' A minute on, the timer's tick runs another batch, which finds today's file archived.

@@ -20,20 +20,11 @@ Public Class TestService
     ''' <summary>Calls OnStart, notes whether it returned before its batch ended, and waits for that
     ''' batch, which runs on another thread.</summary>
     Public Sub StartService()
-        Dim ended As Integer = RunsEnded()
+        Dim ended As Integer = Occurrences(Environment.CurrentDirectory, "*****EndOfRunNLS******")
         OnStart(Nothing)
-        ReturnedBeforeBatchEnded = RunsEnded() = ended
-        For i As Integer = 1 To 600
-            If RunsEnded() > ended Then Return
-            Thread.Sleep(100)
-        Next
-        Throw New TimeoutException("OnStart's batch did not end")
+        ReturnedBeforeBatchEnded = Occurrences(Environment.CurrentDirectory, "*****EndOfRunNLS******") = ended
+        WaitForServiceLog(Environment.CurrentDirectory, "*****EndOfRunNLS******", times:=ended + 1)
     End Sub
-
-    Private Shared Function RunsEnded() As Integer
-        If Not File.Exists("NLS/Log/ServiceLog.txt") Then Return 0
-        Return File.ReadAllLines("NLS/Log/ServiceLog.txt").Count(Function(line) line.EndsWith("*****EndOfRunNLS******"))
-    End Function
 End Class
 
 Public Module TestHelpers
@@ -77,13 +68,26 @@ Public Module TestHelpers
         Return lockFile
     End Function
 
-    Public Function WaitForServiceLog(folder As String, text As String, Optional seconds As Integer = 60) As String
-        Dim serviceLog As String = Path.Combine(folder, "NLS", "Log", "ServiceLog.txt")
+    Public Function WaitForServiceLog(folder As String, text As String, Optional seconds As Integer = 60, Optional times As Integer = 1) As String
         For i As Integer = 1 To seconds * 10
-            If File.Exists(serviceLog) AndAlso File.ReadAllText(serviceLog).Contains(text) Then Return File.ReadAllText(serviceLog)
+            If Occurrences(folder, text) >= times Then Return ServiceLog(folder)
             Thread.Sleep(100)
         Next
-        Throw New TimeoutException(text & " is not in " & serviceLog)
+        Throw New TimeoutException(text & " is not in " & folder & "'s service log " & times & " time(s)")
+    End Function
+
+    Public Function Occurrences(folder As String, text As String) As Integer
+        Return ServiceLog(folder).Split({text}, StringSplitOptions.None).Length - 1
+    End Function
+
+    ''' <summary>The service log in folder, read while the service may still append to it (Mono
+    ''' refuses a writer while a plain File.ReadAllText holds the file).</summary>
+    Public Function ServiceLog(folder As String) As String
+        Dim serviceLogPath As String = Path.Combine(folder, "NLS", "Log", "ServiceLog.txt")
+        If Not File.Exists(serviceLogPath) Then Return ""
+        Using reader As New StreamReader(New FileStream(serviceLogPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            Return reader.ReadToEnd()
+        End Using
     End Function
 
     ''' <summary>The tblNLSLogs row of the batch that read this source file, through the service's constr.</summary>
