@@ -89,13 +89,13 @@ Public Class NLSData
     ''' reported through the ByRef flag and message. Connection setup sits outside the Try, so an
     ''' unreachable server throws to the caller instead.
     ''' </summary>
-    Public Shared Sub TruncateData(ByVal strBatchID As String, ByRef isErrorOccurred As Boolean, ByRef strErrorText As String)
+    Public Shared Sub TruncateData(ByVal strLogFileName As String, ByRef isErrorOccurred As Boolean, ByRef strErrorText As String)
 
         Dim strTableName As String = System.Configuration.ConfigurationManager.AppSettings("TableName")
-        Logger.WriteLog(strBatchID, "TruncateData::TableName" + strTableName)
+        Logger.WriteLog(strLogFileName, "TruncateData::TableName" + strTableName)
 
         Dim constr As String = System.Configuration.ConfigurationManager.ConnectionStrings("constr").ConnectionString
-        Logger.WriteLog(strBatchID, "constr loaded")
+        Logger.WriteLog(strLogFileName, "constr loaded")
 
         Using con As New SqlConnection(constr)
             con.Open()
@@ -109,15 +109,15 @@ Public Class NLSData
             strTruncateQuery = "TRUNCATE TABLE " + strTableName
             command.CommandText = strTruncateQuery
 
-            Logger.WriteLog(strBatchID, "TruncateData::TruncateQuery" + command.CommandText)
+            Logger.WriteLog(strLogFileName, "TruncateData::TruncateQuery" + command.CommandText)
 
             Try
                 command.ExecuteNonQuery()
-                Logger.WriteLog(strBatchID, "TruncateData::Data Truncated Successfully")
+                Logger.WriteLog(strLogFileName, "TruncateData::Data Truncated Successfully")
             Catch ex As Exception
                 strErrorText = "TruncateData::ErrorOccurred-Message" + ex.Message.ToString + " Write On " & Now()
-                Logger.WriteLog(strBatchID, strErrorText)
-                Logger.WriteLog(strBatchID, "TruncateData::ErrorOccurred-" + ex.StackTrace.ToString + " Write On " & Now())
+                Logger.WriteLog(strLogFileName, strErrorText)
+                Logger.WriteLog(strLogFileName, "TruncateData::ErrorOccurred-" + ex.StackTrace.ToString + " Write On " & Now())
                 ' isErrorOccurred is only ever set to True here and never reset. A caller can pass
                 ' one flag through several steps and check it once at the end.
                 isErrorOccurred = True
