@@ -36,8 +36,8 @@ Public Class NlsService
     ''' RunNLS's Exists check decides.
     ''' </summary>
     Private Function GetSourceFileName(ByVal strSourceFolderPath As String) As String
-        Dim strfilename As String = ConfigurationManager.AppSettings("SourceFileExtension")
-        Dim sourceFileName As String = strSourceFolderPath & "NLS_Vantage - Vantage_NLS_" & GetDateStamp() & strfilename
+        Dim strFileExtension As String = ConfigurationManager.AppSettings("SourceFileExtension")
+        Dim sourceFileName As String = strSourceFolderPath & "NLS_Vantage - Vantage_NLS_" & GetDateStamp() & strFileExtension
         If File.Exists(sourceFileName) = False Then
             Logger.WriteServiceLog("GetSourceFileName:: File not available, File Name should be:" & sourceFileName)
         End If
