@@ -304,11 +304,11 @@ Public Class NLSData
         Dim strTargetFileName As String = System.Configuration.ConfigurationManager.AppSettings("TargetFileName")
         Logger.WriteLog(strLogFileName, "TableName:" + strTargetFileName)
 
-        Dim sourceDirectoryInfo As New DirectoryInfo(strTargetFolderPath)
+        Dim targetDirectoryInfo As New DirectoryInfo(strTargetFolderPath)
         ' The folder created is the configured TargetFolderPath, while the XML is written to the
         ' caller's XmlSaveFilePathName. The two paths are not tied together here.
-        If Not (sourceDirectoryInfo.Exists) Then
-            sourceDirectoryInfo.Create()
+        If Not (targetDirectoryInfo.Exists) Then
+            targetDirectoryInfo.Create()
         End If
 
         Logger.WriteLog(strLogFileName, "Start --ExtractDataFromDB")
