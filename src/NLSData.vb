@@ -32,7 +32,7 @@ Public Class NLSData
     ''' </summary>
     Public Shared Sub LogTable(ByVal strLogFileName As String, _
                                ByVal strBatchID As String, _
-                               ByVal strSoureFilePathName As String, _
+                               ByVal strSourceFilePathName As String, _
                                ByVal strTargetFilePathName As String, _
                                ByVal strErrorFilePathName As String, _
                                ByVal strBatchLogFilePathName As String, _
@@ -62,7 +62,7 @@ Public Class NLSData
             ' Each Nothing argument is sent as an empty string, so these columns receive '' rather
             ' than NULL when a path or message is missing.
             command.Parameters.AddWithValue("@BatchID", If(strBatchID, String.Empty))
-            command.Parameters.AddWithValue("@SorceFilePathName", If(strSoureFilePathName, String.Empty))
+            command.Parameters.AddWithValue("@SorceFilePathName", If(strSourceFilePathName, String.Empty))
             command.Parameters.AddWithValue("@TargetFilePathName", If(strTargetFilePathName, String.Empty))
             command.Parameters.AddWithValue("@ErrorFilePathName", If(strErrorFilePathName, String.Empty))
             command.Parameters.AddWithValue("@BatchLogFilePathName", If(strBatchLogFilePathName, String.Empty))
