@@ -344,8 +344,6 @@ Public Class NLSData
                                                  ByRef strErrorText As String) As Boolean
         Dim isSuccess As Boolean = False
 
-        Dim strEncryptedFileNameExtension As String = System.Configuration.ConfigurationManager.AppSettings("EncryptedFileNameExtension")
-
         Try
             Using outfile As New StreamWriter(strSha256SumFilePathName)
                 Using sha As SHA256 = SHA256.Create()
