@@ -61,7 +61,7 @@ Namespace PgpUtil
             Throw New ArgumentException("Can't find encryption key in key ring.")
         End Function
 
-        Public Shared Sub EncryptFile(ByVal inputFile As [String], ByVal outputFile As [String], ByVal encKey As PgpPublicKey, ByVal armor As Boolean, ByVal withIntegrityCheck As Boolean)
+        Public Shared Sub EncryptFile(ByVal inputFile As String, ByVal outputFile As String, ByVal encKey As PgpPublicKey, ByVal armor As Boolean, ByVal withIntegrityCheck As Boolean)
             Try
 
                 Using memoryStream As New MemoryStream()
