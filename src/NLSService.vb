@@ -214,8 +214,6 @@ Public Class NlsService
                 GoTo Finish
             End If
             '-----------------------------------------------------------------
-            Dim strSourceFolderPath As String = strTargetXMLFolderPath
-
             Dim strTargetZipFolderPath = strTargetDatePath + "/ZIP/" & strTimeStampFolderName & GetDateTimeStamp()
             If (Directory.Exists(strTargetZipFolderPath) = False) Then
                 Directory.CreateDirectory(strTargetZipFolderPath)
@@ -228,7 +226,7 @@ Public Class NlsService
             '----------------------------------------------------
             If (IsError = False) Then
                 Logger.WriteLog(LogFilePath, "StartOfNLSData.ZipFileCreation()")
-                NLSData.GenerateZipFile(LogFilePath, strSourceFolderPath, strZipFilePathName, IsError, ErrorMessage)
+                NLSData.GenerateZipFile(LogFilePath, strTargetXMLFolderPath, strZipFilePathName, IsError, ErrorMessage)
                 Logger.WriteLog(LogFilePath, "EndOfNLSData.ZipFileCreation()")
             Else
                 GoTo Finish
